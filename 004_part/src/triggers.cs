@@ -1,0 +1,133 @@
+using System;
+using System.Data;
+using System.Data.SqlClient;
+using System.Data.SqlTypes;
+using Microsoft.SqlServer.Server;
+using System.IO;
+using System.Transactions;
+
+public class Triggers
+{
+    [Microsoft.SqlServer.Server.SqlTrigger (Name="uploads_ins", Target="uploads", Event="FOR INSERT")]
+    public static void uploads_ins ()
+    {
+		// neue Datei in win, uploads: auf vorhandensein prüfen, nach projekte/ kunde kopieren
+		
+		String dateiname = null;
+		String kunde = null;
+		String d_quelle = null;
+		String d_ziel = null;
+		String pfad = null;
+		String whereback = null;
+
+		SqlCommand con = null;
+
+		SqlConnection interim = new SqlConnection("context connection=true");
+
+		SqlDataReader reader = null;
+
+		String ereignis = null;
+
+		SqlTriggerContext triggContext = SqlContext.TriggerContext;
+
+		if (triggContext.TriggerAction == TriggerAction.Delete)
+		{
+			try
+			{
+				Transaction.Current.Rollback();
+			}
+			catch
+			{
+			}
+		}
+		else
+		{
+			if (triggContext.TriggerAction == TriggerAction.Update)
+			{
+            	int upcount = triggContext.ColumnCount - 1;
+            	bool columnfound = false;
+				String columnname = "";
+				interim.Open();
+            	con = new SqlCommand(ereignis, interim);
+            	reader = con.ExecuteReader();
+				reader.Read();
+				
+            	for (int i = 0; i <= upcount; i++)
+            	{
+                	if (triggContext.IsUpdatedColumn(i))
+                	{
+                	    columnname = reader.GetName(i);
+		    			if (columnname=="kunde" || columnname=="datei")
+					    {
+						    columnfound = true;
+						    break;
+					    	}
+				   }
+				}
+				reader.Close();
+				con.Dispose();
+				if(columnfound)
+			   	{
+					try
+					{
+						Transaction.Current.Rollback();
+					}
+					catch
+					{
+					}
+			    	}
+		   }
+		   else
+		   {
+		   		whereback = @"c:\inetpub\wwwroot\uploads\";
+				pfad = @"d:\projekte\dateien\";
+				ereignis = "SELECT datei, kunde FROM inserted;";
+				interim.Open();
+				con = new SqlCommand(ereignis, interim);
+				reader = con.ExecuteReader();
+				dateiname = "leer";
+				while(reader.Read())
+				{
+					dateiname = reader.GetString(0);
+					kunde = Convert.ToString(reader.GetInt32(1));
+					d_quelle = whereback + dateiname;
+					d_ziel = pfad + kunde + @"\" + DateTime.Today.ToString("yyyy-MM-dd");
+					if(LiegtInOrdner(whereback, d_quelle) && LiegtInOrdner(d_ziel, d_ziel + @"\" + dateiname) && File.Exists(d_quelle))
+					{
+						if(!(Directory.Exists(d_ziel)))
+						{
+							Directory.CreateDirectory(d_ziel); 
+						}
+						d_ziel = d_ziel + @"\" + dateiname;
+						File.Copy(d_quelle,d_ziel, true);
+						File.Delete(d_quelle);
+					}
+					else
+					{
+						Transaction.Current.Rollback();
+					}
+				}
+				reader.Close();
+				con.Dispose();
+			}
+		}
+    }
+
+    private static bool LiegtInOrdner(String basis, String datei)
+    {
+        try
+        {
+            String basisVoll = Path.GetFullPath(basis);
+            if (!basisVoll.EndsWith(Path.DirectorySeparatorChar.ToString()))
+            {
+                basisVoll += Path.DirectorySeparatorChar;
+            }
+            String dateiVoll = Path.GetFullPath(datei);
+            return dateiVoll.StartsWith(basisVoll, StringComparison.OrdinalIgnoreCase);
+        }
+        catch (Exception)
+        {
+            return false;
+        }
+    }
+};
