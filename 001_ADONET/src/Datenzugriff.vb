@@ -9,7 +9,7 @@ Public Class Datenzugriff
     Public Shared Sub LagerbuchungSelect(ByVal artikel As Integer, ByVal lager As Short, ByVal stk As Integer, ByRef ok As Short)
 
         Dim con As New SqlConnection
-        Dim conStr As String = "server=SRVSQL2017;database=wawi;Integrated Security=SSPI"
+        Dim conStr As String = My.Settings.wawiConnectionString
         Dim cmdStr As String = "EXEC dbo.sp_lagerbuchung_select @artikel, @lager, @stk"
         Try
             con.ConnectionString = conStr
@@ -37,7 +37,7 @@ Public Class Datenzugriff
     Public Shared Sub LagerbuchungAufruf(ByVal artikel As Integer, ByVal lager As Short, ByVal stk As Integer, ByRef ok As Short)
 
         Dim con As New SqlConnection
-        Dim conStr As String = "server=SRVSQL2017;database=wawi;Integrated Security=SSPI"
+        Dim conStr As String = My.Settings.wawiConnectionString
         Dim cmdStr As String = "EXEC dbo.sp_lagerbuchung_aufruf @artikel, @lager, @stk, @ok OUTPUT"
         Try
             con.ConnectionString = conStr
