@@ -43,3 +43,40 @@ BEGIN
     END
 END;
 GO
+
+-- CLR routines: SQL Server 2017 loads the net48 build of 003_part from the server's disk. Under
+-- "clr strict security" an unsigned assembly needs a trustworthy database.
+EXEC sp_configure 'clr enabled', 1;
+RECONFIGURE;
+GO
+ALTER DATABASE wawi SET TRUSTWORTHY ON;
+GO
+CREATE ASSEMBLY [003_part] FROM 'C:\wawi\003_part\src\bin\Release\net48\003_part.dll' WITH PERMISSION_SET = SAFE;
+GO
+CREATE PROCEDURE dbo.sp_lagerbuchung_clr_output @artikel int, @lager tinyint, @stk int, @anzahl int OUTPUT
+AS EXTERNAL NAME [003_part].[StoredProcedures].sp_lagerbuchung_clr_output;
+GO
+CREATE PROCEDURE dbo.sp_lagerbuchung_clr_select @artikel int, @lager tinyint, @stk int
+AS EXTERNAL NAME [003_part].[StoredProcedures].sp_lagerbuchung_clr_select;
+GO
+CREATE PROCEDURE dbo.sp_lagerbuchung_clr_return @artikel int, @lager tinyint, @stk int
+AS EXTERNAL NAME [003_part].[StoredProcedures].sp_lagerbuchung_clr_return;
+GO
+CREATE PROCEDURE dbo.sp_lagerbuchung_clr_print @artikel int, @lager tinyint, @stk int
+AS EXTERNAL NAME [003_part].[StoredProcedures].sp_lagerbuchung_clr_print;
+GO
+CREATE PROCEDURE dbo.sp_lagerbuchung_clr_kombi @artikel int, @lager tinyint, @stk int, @anzahl int OUTPUT, @zeilenausgabe bit
+AS EXTERNAL NAME [003_part].[StoredProcedures].sp_lagerbuchung_clr_kombi;
+GO
+CREATE FUNCTION dbo.hallo() RETURNS nvarchar(4000)
+AS EXTERNAL NAME [003_part].[UserDefinedFunctions].hallo;
+GO
+CREATE FUNCTION dbo.fn_neg_zahl(@sql_wert nvarchar(4000)) RETURNS money
+AS EXTERNAL NAME [003_part].[UserDefinedFunctions].fn_neg_zahl;
+GO
+CREATE FUNCTION dbo.fn_mail_ok(@email nvarchar(4000)) RETURNS bit
+AS EXTERNAL NAME [003_part].[UserDefinedFunctions].fn_mail_ok;
+GO
+CREATE AGGREGATE dbo.fn_liste(@value nvarchar(4000)) RETURNS nvarchar(4000)
+EXTERNAL NAME [003_part].[fn_liste];
+GO

@@ -32,10 +32,7 @@ public class UserDefinedFunctions
 
         wert = Convert.ToString(sql_wert);
 
-        // This looks at the second-to-last character, not the last one. The input is assumed to
-        // have a sign followed by one more character, and input shorter than two characters
-        // throws.
-        if (wert.Substring((wert.Length - 2), 1) == "-")
+        if (wert.Substring((wert.Length - 1), 1) == "-")
         {
             // Every minus sign is removed and a single one is put in front, so the sign always
             // ends up leading.
