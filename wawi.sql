@@ -12,6 +12,15 @@ CREATE TABLE dbo.lagerstand (
 );
 GO
 
+-- Uploaded files; the CLR trigger uploads_ins of 004_part watches this table.
+CREATE TABLE dbo.uploads (
+    id int IDENTITY CONSTRAINT pk_uploads PRIMARY KEY,
+    datei nvarchar(255) NOT NULL,
+    kunde int NOT NULL,
+    bemerkung nvarchar(255) NULL
+);
+GO
+
 -- Returns one row of one column: 1 after an update, 2 after an insert.
 CREATE PROCEDURE dbo.sp_lagerbuchung_select @artikel int, @lager tinyint, @stk int
 AS
@@ -44,7 +53,7 @@ BEGIN
 END;
 GO
 
--- CLR routines: SQL Server 2017 loads the net48 build of 003_part from the server's disk. Under
+-- CLR routines: SQL Server 2017 loads the net48 builds of 003_part and 004_part from the server's disk. Under
 -- "clr strict security" an unsigned assembly needs a trustworthy database.
 EXEC sp_configure 'clr enabled', 1;
 RECONFIGURE;
@@ -79,4 +88,18 @@ AS EXTERNAL NAME [003_part].[UserDefinedFunctions].fn_mail_ok;
 GO
 CREATE AGGREGATE dbo.fn_liste(@value nvarchar(4000)) RETURNS nvarchar(4000)
 EXTERNAL NAME [003_part].[fn_liste];
+GO
+CREATE ASSEMBLY [004_part] FROM 'C:\wawi\004_part\src\bin\Release\net48\004_part.dll' WITH PERMISSION_SET = EXTERNAL_ACCESS;
+GO
+CREATE PROCEDURE dbo.sp_ordnerinhalt @pfad nvarchar(4000)
+AS EXTERNAL NAME [004_part].[StoredProcedures].sp_ordnerinhalt;
+GO
+CREATE PROCEDURE dbo.sp_ordnerinhalt2 @pfad nvarchar(4000)
+AS EXTERNAL NAME [004_part].[StoredProcedures].sp_ordnerinhalt2;
+GO
+CREATE PROCEDURE dbo.sp_ordnerinhalt3 @pfad nvarchar(4000), @dateien bit, @ordner bit
+AS EXTERNAL NAME [004_part].[StoredProcedures].sp_ordnerinhalt3;
+GO
+CREATE TRIGGER uploads_ins ON dbo.uploads FOR INSERT, UPDATE, DELETE
+AS EXTERNAL NAME [004_part].[Triggers].uploads_ins;
 GO

@@ -8,7 +8,7 @@ using System.Transactions;
 
 public class Triggers
 {
-    [Microsoft.SqlServer.Server.SqlTrigger (Name="uploads_ins", Target="uploads", Event="FOR INSERT")]
+    [Microsoft.SqlServer.Server.SqlTrigger (Name="uploads_ins", Target="uploads", Event="FOR INSERT, UPDATE, DELETE")]
     public static void uploads_ins ()
     {
 		// neue Datei in win, uploads: auf vorhandensein prüfen, nach projekte/ kunde kopieren
@@ -48,6 +48,7 @@ public class Triggers
             	bool columnfound = false;
 				String columnname = "";
 				interim.Open();
+				ereignis = "SELECT * FROM inserted;";
             	con = new SqlCommand(ereignis, interim);
             	reader = con.ExecuteReader();
 				reader.Read();

@@ -1,5 +1,5 @@
 // Stand-in for SQL Server 2017 as host of CLR routines (not SQL Server itself): loads the net10.0 build of
-// a registered assembly and calls a routine inside a transaction on wawi, as SQL Server does.
+// a registered assembly and calls a routine, or the triggers of a statement, inside a transaction on wawi.
 using System.Data.SqlTypes;
 using System.Reflection;
 using System.Runtime.Loader;
@@ -13,6 +13,9 @@ public static class Host
 
     internal static NpgsqlConnection Pg;
     internal static NpgsqlTransaction PgTransaction;
+
+    // The assemblies that wawi.sql registers.
+    static readonly string[] Registered = ["003_part", "004_part"];
 
     // An assembly is found by its name as the build of this repository lays it out:
     // <name>/src/bin/<configuration>/net10.0/<name>.dll
@@ -49,6 +52,41 @@ public static class Host
             if (method.ReturnType != typeof(void))
                 output.WriteLine($"return: {Text(result)}");
         });
+    }
+
+    // insert <table> col=value..., update <table> keycol=value col=value..., delete <table> col=value:
+    // runs the statement, fills the pseudo-table inserted with the rows it wrote and calls each trigger
+    // of a registered assembly whose SqlTrigger attribute names that table and that event.
+    public static void Dml(string verb, string table, string[] pairs, TextWriter output)
+    {
+        var action = Enum.Parse<TriggerAction>(verb, true);
+        var triggers = Registered.SelectMany(a => Assembly.Load(a).GetTypes()).SelectMany(t => t.GetMethods())
+            .Where(m => m.GetCustomAttribute<SqlTriggerAttribute>() is { } t && t.Target == table.Split('.').Last()
+                && t.Event.Contains(verb, StringComparison.OrdinalIgnoreCase)).ToList();
+        var values = pairs.Select(p => p.Split('=', 2)).ToArray();
+        var names = values.Select(v => v[0]).ToArray();
+        var sql = action switch
+        {
+            TriggerAction.Insert => $"INSERT INTO {table} ({string.Join(", ", names)}) VALUES ({string.Join(", ", names.Select((_, i) => "@v" + i))})",
+            TriggerAction.Update => $"UPDATE {table} SET {string.Join(", ", names.Skip(1).Select((n, i) => $"{n} = @v{i + 1}"))} WHERE {names[0]} = @v0",
+            _ => $"DELETE FROM {table} WHERE {names[0]} = @v0"
+        };
+        int rows = 0;
+        if (Call(output, () =>
+        {
+            new NpgsqlCommand($"CREATE TEMP TABLE inserted ON COMMIT DROP AS SELECT * FROM {table} WITH NO DATA", Pg, PgTransaction).ExecuteNonQuery();
+            using var command = new NpgsqlCommand(action == TriggerAction.Delete ? sql : $"WITH w AS ({sql} RETURNING *) INSERT INTO inserted SELECT * FROM w", Pg, PgTransaction);
+            for (int i = 0; i < values.Length; i++)
+                command.Parameters.Add(new NpgsqlParameter("v" + i, NpgsqlTypes.NpgsqlDbType.Unknown) { Value = values[i][1] == "NULL" ? DBNull.Value : values[i][1] });
+            rows = command.ExecuteNonQuery();
+            var written = action == TriggerAction.Update ? names[1..] : action == TriggerAction.Insert ? names : [];
+            using (var reader = new NpgsqlCommand("SELECT * FROM inserted LIMIT 0", Pg, PgTransaction).ExecuteReader())
+                SqlContext.TriggerContext = new SqlTriggerContext(action,
+                    Enumerable.Range(0, reader.FieldCount).Select(i => written.Contains(reader.GetName(i))).ToArray());
+            foreach (var trigger in triggers)
+                trigger.Invoke(null, null);
+        }))
+            output.WriteLine($"({rows} rows affected)");
     }
 
     // As SQL Server does in a parallel plan, a second instance takes part of the values and is merged
@@ -88,9 +126,10 @@ public static class Host
         {
             routine();
         }
-        catch (TargetInvocationException e)
+        catch (Exception e) when (e is TargetInvocationException or NpgsqlException)
         {
-            output.WriteLine($"Msg: {(e.InnerException is PostgresException p ? p.MessageText : e.InnerException.Message)}");
+            e = e.InnerException ?? e;
+            output.WriteLine($"Msg: {(e is PostgresException p ? p.MessageText : e.Message)}");
             return false;
         }
         finally
@@ -98,7 +137,10 @@ public static class Host
             Transaction.Current = null;
         }
         if (transaction.TransactionInformation.Status == TransactionStatus.Aborted)
+        {
+            output.WriteLine("The transaction ended in the trigger. The batch has been aborted.");
             return false;
+        }
         pgTransaction.Commit();
         transaction.Commit();
         return true;
