@@ -97,12 +97,12 @@ static class Tds
             return;
         }
         r.ReadUInt16();
-        var parameters = new List<(string Name, bool Output, object Value)>();
+        var parameters = new List<(string Name, object Value)>();
         while (r.BaseStream.Position < r.BaseStream.Length)
         {
             var name = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2));
-            var status = r.ReadByte();
-            parameters.Add((name, (status & 1) == 1, Value(r)));
+            r.ReadByte();
+            parameters.Add((name, Value(r)));
         }
         Run(pg, w, (string)parameters[0].Value, parameters.Skip(2).ToList(), true);
     }
@@ -129,7 +129,7 @@ static class Tds
         };
     }
 
-    static void Run(NpgsqlConnection pg, BinaryWriter w, string sql, List<(string Name, bool Output, object Value)> parameters, bool rpc)
+    static void Run(NpgsqlConnection pg, BinaryWriter w, string sql, List<(string Name, object Value)> parameters, bool rpc)
     {
         var exec = Regex.Match(sql, @"^\s*EXEC(?:UTE)?\s+([\w.]+)\s*(.*?)[\s;]*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
         var outputs = new List<string>();
