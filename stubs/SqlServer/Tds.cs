@@ -116,13 +116,13 @@ static class Tds
             int length = r.ReadUInt16();
             return length == 0xFFFF ? DBNull.Value : Encoding.Unicode.GetString(r.ReadBytes(length));
         }
-        if (type != 0x26 && type != 0x68)
+        if (type != 0x26)
             throw new NotSupportedException($"parameter type 0x{type:X2}");
         r.ReadByte();
         return r.ReadByte() switch
         {
             0 => DBNull.Value,
-            1 => type == 0x68 ? r.ReadByte() != 0 : (short)r.ReadByte(),
+            1 => (short)r.ReadByte(),
             2 => r.ReadInt16(),
             4 => r.ReadInt32(),
             _ => r.ReadInt64()
@@ -208,9 +208,9 @@ static class Tds
     }
 
     static int Size(Type type) =>
-        type == typeof(bool) ? 1 : type == typeof(short) ? 2 : type == typeof(int) ? 4 : type == typeof(long) ? 8 : 0;
+        type == typeof(short) ? 2 : type == typeof(int) ? 4 : type == typeof(long) ? 8 : 0;
 
-    // INTN and BITN for whole numbers and truth values, NVARCHAR for all else.
+    // INTN for whole numbers, NVARCHAR for all else.
     static void TypeInfo(BinaryWriter w, Type type)
     {
         if (Size(type) == 0)
@@ -221,7 +221,7 @@ static class Tds
         }
         else
         {
-            w.Write((byte)(type == typeof(bool) ? 0x68 : 0x26));
+            w.Write((byte)0x26);
             w.Write((byte)Size(type));
         }
     }
