@@ -1,25 +1,25 @@
 Public Class ADONET
 
     ''' <summary>
-    ''' Checks the fields in order and stops at the first empty one, putting focus there. Only when
-    ''' all three are filled does the booking run.
+    ''' Checks the fields in order and stops at the first one that is empty or holds no whole number
+    ''' of its type, putting focus there. Only when all three hold numbers does the booking run.
     ''' </summary>
     Private Sub btn_proz_select_Click(sender As Object, e As EventArgs) Handles btn_proz_select.Click
 
         ' alle Eingaben überprüfen und Eingabefehler abfangen
-        If txt_artikel.Text = "" Then
+        If Not Integer.TryParse(txt_artikel.Text, Nothing) Then
             MessageBox.Show("Geben Sie eine Artikelnummer ein!",
                             "Eingabefehler",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Exclamation)
             txt_artikel.Focus()
-        ElseIf txt_lager.Text = "" Then
+        ElseIf Not Short.TryParse(txt_lager.Text, Nothing) Then
             MessageBox.Show("Geben Sie eine Lagernummer ein!",
                             "Eingabefehler",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Exclamation)
             txt_lager.Focus()
-        ElseIf txt_stk.Text = "" Then
+        ElseIf Not Integer.TryParse(txt_stk.Text, Nothing) Then
             MessageBox.Show("Geben Sie bitte eine Menge ein!",
                             "Eingabefehler",
                             MessageBoxButtons.OK,
@@ -28,9 +28,7 @@ Public Class ADONET
         Else
             ' alle wichtigen Variablen deklarieren
             Dim ArtikelNr As Integer = txt_artikel.Text
-            ' The text converts implicitly on assignment, so a warehouse number must fit a Short
-            ' (-32768 to 32767). Input such as "40000" or non-numeric text throws here, since only
-            ' empty fields are rejected above.
+            ' The checks above let through only whole numbers that fit, so the text converts here.
             Dim LagerNr As Short = txt_lager.Text
             Dim Menge As Integer = txt_stk.Text
             ' Starts at 0, which both result checks treat as failure.
@@ -66,19 +64,19 @@ Public Class ADONET
     Private Sub btn_proz_output_Click(sender As Object, e As EventArgs) Handles btn_proz_output.Click
 
         ' alle Eingaben überprüfen und Eingabefehler abfangen
-        If txt_artikel.Text = "" Then
+        If Not Integer.TryParse(txt_artikel.Text, Nothing) Then
             MessageBox.Show("Geben Sie eine Artikelnummer ein!",
                             "Eingabefehler",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Exclamation)
             txt_artikel.Focus()
-        ElseIf txt_lager.Text = "" Then
+        ElseIf Not Short.TryParse(txt_lager.Text, Nothing) Then
             MessageBox.Show("Geben Sie eine Lagernummer ein!",
                             "Eingabefehler",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Exclamation)
             txt_lager.Focus()
-        ElseIf txt_stk.Text = "" Then
+        ElseIf Not Integer.TryParse(txt_stk.Text, Nothing) Then
             MessageBox.Show("Geben Sie bitte eine Menge ein!",
                             "Eingabefehler",
                             MessageBoxButtons.OK,
@@ -87,8 +85,7 @@ Public Class ADONET
         Else
             ' alle wichtigen Variablen deklarieren
             Dim ArtikelNr As Integer = txt_artikel.Text
-            ' As in the SELECT handler, LagerNr must fit a Short and all three fields must hold
-            ' whole numbers, or the conversion throws before the procedure runs.
+            ' As in the SELECT handler, the checks above let through only whole numbers that fit.
             Dim LagerNr As Short = txt_lager.Text
             Dim Menge As Integer = txt_stk.Text
             Dim ReturnValue As Short

@@ -30,6 +30,9 @@ Public Class Datenzugriff
         Catch ex As Exception
             ' On any error, ok keeps the value the caller passed in.
             MessageBox.Show(ex.Message, "Datenzugriffsfehler", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        Finally
+            ' Runs on an error too, so the connection goes back to the pool.
+            con.Close()
         End Try
     End Sub
 
@@ -57,6 +60,9 @@ Public Class Datenzugriff
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Datenzugriffsfehler", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        Finally
+            ' Runs on an error too, so the connection goes back to the pool.
+            con.Close()
         End Try
     End Sub
 

@@ -105,10 +105,12 @@ namespace sql_smo_2017
         }
         private void lib_db_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
-            // SelectedItem becomes null when the list is cleared or the selection removed.
-            // Convert.ToString then yields an empty string, and the lookup by that name is passed
-            // on without a check.
-            tabellen_einlesen(server_conn, Convert.ToString(lib_db.SelectedItem));
+            // SelectedItem becomes null when the list is cleared or the selection removed; then
+            // there is no database to read.
+            if (lib_db.SelectedItem != null)
+            {
+                tabellen_einlesen(server_conn, Convert.ToString(lib_db.SelectedItem));
+            }
         }
     }
 }

@@ -43,6 +43,7 @@ public class StoredProcedures
             }            
         }
         cmd.Dispose();
+        cnn.Close();
     }
 
     [Microsoft.SqlServer.Server.SqlProcedure]
@@ -76,6 +77,7 @@ public class StoredProcedures
             }
         }
         cmd.Dispose();
+        cnn.Close();
 
         Zeile.SetValue(0, anzahl);
         SqlContext.Pipe.SendResultsStart(Zeile);
@@ -111,6 +113,7 @@ public class StoredProcedures
             }
         }
         cmd.Dispose();
+        cnn.Close();
         return anzahl;
     }
 
@@ -142,6 +145,7 @@ public class StoredProcedures
             }
         }
         cmd.Dispose();
+        cnn.Close();
         // The count is sent as a text message rather than as a result set.
         SqlContext.Pipe.Send(Convert.ToString(anzahl));
     }
@@ -180,6 +184,7 @@ public class StoredProcedures
             }
         }
         cmd.Dispose();
+        cnn.Close();
         // When zeilenausgabe is NULL, the comparison does not yield true, so no row is sent.
         if (zeilenausgabe == true)
         {

@@ -30,6 +30,12 @@ public class UserDefinedFunctions
 
         string wert = null;
 
+        // NULL gives NULL; its text "Null" is no number.
+        if (sql_wert.IsNull)
+        {
+            return SqlMoney.Null;
+        }
+
         wert = Convert.ToString(sql_wert);
 
         if (wert.Substring((wert.Length - 1), 1) == "-")

@@ -41,6 +41,7 @@ public class RoutinenTests
     [InlineData("hallo", "", "return: Hallo, ich komme aus der CLR ;-)\n")]
     [InlineData("fn_neg_zahl", "1.234,50-", "return: -1234,50\n")]
     [InlineData("fn_neg_zahl", "5", "return: 5,00\n")]
+    [InlineData("fn_neg_zahl", "NULL", "return: NULL\n")]
     [InlineData("fn_mail_ok", "kunde@example.de", "return: True\n")]
     [InlineData("fn_mail_ok", "kunde.example.de", "return: False\n")]
     [InlineData("fn_liste", "a NULL b c", "a;b;c\n")]

@@ -51,7 +51,7 @@ public class StoredProcedures
 		
 		// Einrichten der drei Spalten
 		SqlMetaData m1 = new SqlMetaData("objektname", SqlDbType.NVarChar, 255);
-		SqlMetaData m2 = new SqlMetaData("groesse", SqlDbType.Int);
+		SqlMetaData m2 = new SqlMetaData("groesse", SqlDbType.BigInt);
 		SqlMetaData m3 = new SqlMetaData("ist_ordner", SqlDbType.Bit);
 		SqlDataRecord r = new SqlDataRecord(new SqlMetaData[]{m1,m2,m3});
 		
@@ -70,7 +70,7 @@ public class StoredProcedures
 			foreach( FileInfo objekt in D1.GetFiles() )
 			{
 				r.SetValue(0,objekt.Name);
-				r.SetValue(1,(SqlInt32)(int)objekt.Length);
+				r.SetValue(1,(SqlInt64)objekt.Length);
 				SqlContext.Pipe.SendResultsRow(r);
 			}
 			
@@ -100,7 +100,7 @@ public class StoredProcedures
 	
 		// Einrichten der drei Spalten
 		SqlMetaData m1 = new SqlMetaData("objektname", SqlDbType.NVarChar, 255);
-		SqlMetaData m2 = new SqlMetaData("groesse", SqlDbType.Int);
+		SqlMetaData m2 = new SqlMetaData("groesse", SqlDbType.BigInt);
 		SqlMetaData m3 = new SqlMetaData("ist_ordner", SqlDbType.Bit);
 		SqlDataRecord r = new SqlDataRecord(new SqlMetaData[]{m1,m2,m3});
 		
@@ -121,7 +121,7 @@ public class StoredProcedures
 				foreach( FileInfo objekt in D1.GetFiles() )
 				{
 					r.SetValue(0,objekt.Name);
-					r.SetValue(1,(SqlInt32)(int)objekt.Length);
+					r.SetValue(1,(SqlInt64)objekt.Length);
 					SqlContext.Pipe.SendResultsRow(r);
 				}
 			}

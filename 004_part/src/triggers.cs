@@ -4,6 +4,7 @@ using System.Data.SqlClient;
 using System.Data.SqlTypes;
 using Microsoft.SqlServer.Server;
 using System.IO;
+using System.Collections.Generic;
 using System.Transactions;
 
 public class Triggers
@@ -67,6 +68,7 @@ public class Triggers
 				}
 				reader.Close();
 				con.Dispose();
+				interim.Close();
 				if(columnfound)
 			   	{
 					try
@@ -87,6 +89,7 @@ public class Triggers
 				con = new SqlCommand(ereignis, interim);
 				reader = con.ExecuteReader();
 				dateiname = "leer";
+				List<String[]> verschoben = new List<String[]>();
 				while(reader.Read())
 				{
 					dateiname = reader.GetString(0);
@@ -102,14 +105,22 @@ public class Triggers
 						d_ziel = d_ziel + @"\" + dateiname;
 						File.Copy(d_quelle,d_ziel, true);
 						File.Delete(d_quelle);
+						verschoben.Add(new String[] { d_quelle, d_ziel });
 					}
 					else
 					{
 						Transaction.Current.Rollback();
+						// schon verschobene Dateien zurück nach uploads, keine weitere Zeile
+						foreach (String[] datei in verschoben)
+						{
+							File.Move(datei[1], datei[0]);
+						}
+						break;
 					}
 				}
 				reader.Close();
 				con.Dispose();
+				interim.Close();
 			}
 		}
     }

@@ -12,6 +12,8 @@ namespace System.Data.SqlClient
         public SqlConnection(string connectionString) { }
 
         public void Open() { }
+
+        public void Close() { }
     }
 
     public class SqlParameterCollection : List<(string Name, object Value)>
