@@ -19,15 +19,15 @@ public class Triggers
 		String d_quelle = null;
 		String d_ziel = null;
 		String pfad = null;
-		String whereback = null;
+		String uploadordner = null;
 
-		SqlCommand con = null;
+		SqlCommand cmd = null;
 
-		SqlConnection interim = new SqlConnection("context connection=true");
+		SqlConnection cnn = new SqlConnection("context connection=true");
 
 		SqlDataReader reader = null;
 
-		String ereignis = null;
+		String SQL = null;
 
 		SqlTriggerContext triggContext = SqlContext.TriggerContext;
 
@@ -48,10 +48,10 @@ public class Triggers
             	int upcount = triggContext.ColumnCount - 1;
             	bool columnfound = false;
 				String columnname = "";
-				interim.Open();
-				ereignis = "SELECT * FROM inserted;";
-            	con = new SqlCommand(ereignis, interim);
-            	reader = con.ExecuteReader();
+				cnn.Open();
+				SQL = "SELECT * FROM inserted;";
+            	cmd = new SqlCommand(SQL, cnn);
+            	reader = cmd.ExecuteReader();
 				reader.Read();
 				
             	for (int i = 0; i <= upcount; i++)
@@ -67,8 +67,8 @@ public class Triggers
 				   }
 				}
 				reader.Close();
-				con.Dispose();
-				interim.Close();
+				cmd.Dispose();
+				cnn.Close();
 				if(columnfound)
 			   	{
 					try
@@ -82,21 +82,21 @@ public class Triggers
 		   }
 		   else
 		   {
-		   		whereback = @"c:\inetpub\wwwroot\uploads\";
+		   		uploadordner = @"c:\inetpub\wwwroot\uploads\";
 				pfad = @"d:\projekte\dateien\";
-				ereignis = "SELECT datei, kunde FROM inserted;";
-				interim.Open();
-				con = new SqlCommand(ereignis, interim);
-				reader = con.ExecuteReader();
+				SQL = "SELECT datei, kunde FROM inserted;";
+				cnn.Open();
+				cmd = new SqlCommand(SQL, cnn);
+				reader = cmd.ExecuteReader();
 				dateiname = "leer";
 				List<String[]> verschoben = new List<String[]>();
 				while(reader.Read())
 				{
 					dateiname = reader.GetString(0);
 					kunde = Convert.ToString(reader.GetInt32(1));
-					d_quelle = whereback + dateiname;
+					d_quelle = uploadordner + dateiname;
 					d_ziel = pfad + kunde + @"\" + DateTime.Today.ToString("yyyy-MM-dd");
-					if(LiegtInOrdner(whereback, d_quelle) && LiegtInOrdner(d_ziel, d_ziel + @"\" + dateiname) && File.Exists(d_quelle))
+					if(LiegtInOrdner(uploadordner, d_quelle) && LiegtInOrdner(d_ziel, d_ziel + @"\" + dateiname) && File.Exists(d_quelle))
 					{
 						if(!(Directory.Exists(d_ziel)))
 						{
@@ -119,8 +119,8 @@ public class Triggers
 					}
 				}
 				reader.Close();
-				con.Dispose();
-				interim.Close();
+				cmd.Dispose();
+				cnn.Close();
 			}
 		}
     }
