@@ -26,7 +26,7 @@ public class StoredProcedures
         cmd.Parameters.AddWithValue("@artikel", artikel);
         cmd.Parameters.AddWithValue("@lager", lager);
         cmd.Parameters.AddWithValue("@stk", stk);
-        anzahl = (SqlInt32)cmd.ExecuteNonQuery();
+        anzahl = cmd.ExecuteNonQuery();
         // When no row matched, a new stock row is created with stk as its starting amount.
         if (anzahl == 0)
         {
@@ -34,7 +34,7 @@ public class StoredProcedures
             {
                 SQL = "INSERT INTO dbo.lagerstand (artnr, lagnr, menge) VALUES (@artikel, @lager, @stk);";
                 cmd.CommandText = SQL;
-                anzahl = (SqlInt32)cmd.ExecuteNonQuery();
+                anzahl = cmd.ExecuteNonQuery();
             }
             catch
             {
@@ -161,22 +161,21 @@ public class StoredProcedures
         SqlCommand cmd = null;
         SqlConnection cnn = new SqlConnection("context connection=true");
         SqlMetaData Spalte = new SqlMetaData("Ergebnis", System.Data.SqlDbType.Int);
-        SqlMetaData[] zeile = {Spalte};
-        SqlDataRecord Zeile = new SqlDataRecord(zeile);
+        SqlDataRecord Zeile = new SqlDataRecord(Spalte);
         cnn.Open();
         SQL = "UPDATE dbo.lagerstand SET menge = menge + @stk WHERE artnr = @artikel AND lagnr = @lager;";
         cmd = new SqlCommand(SQL, cnn);
         cmd.Parameters.AddWithValue("@artikel", artikel);
         cmd.Parameters.AddWithValue("@lager", lager);
         cmd.Parameters.AddWithValue("@stk", stk);
-        anzahl = (SqlInt32)cmd.ExecuteNonQuery();        
+        anzahl = cmd.ExecuteNonQuery();        
         if (anzahl == 0)
         {
             try
             {
                 SQL = "INSERT INTO dbo.lagerstand (artnr, lagnr, menge) VALUES (@artikel, @lager, @stk);";
                 cmd.CommandText = SQL;
-                anzahl = (SqlInt32)cmd.ExecuteNonQuery();
+                anzahl = cmd.ExecuteNonQuery();
             }
             catch (Exception)
             {

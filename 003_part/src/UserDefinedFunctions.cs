@@ -26,8 +26,6 @@ public class UserDefinedFunctions
     {
         decimal decWert = 0.0M;
 
-        SqlMoney smRueckgabe = 0;
-
         string wert = null;
 
         // NULL gives NULL; its text "Null" is no number.
@@ -51,9 +49,7 @@ public class UserDefinedFunctions
 
         decWert = Convert.ToDecimal(wert);
 
-        smRueckgabe = (SqlMoney)decWert;
-
-        return smRueckgabe;
+        return decWert;
     }
 
     [Microsoft.SqlServer.Server.SqlFunction()]
@@ -106,12 +102,7 @@ public class UserDefinedFunctions
             }
             else
             {
-                string Aus = null;
-
-                Aus = Convert.ToString(Ergebnis);
-                Aus = Aus.Substring(1);
-
-                return new SqlString(Aus);
+                return new SqlString(Convert.ToString(Ergebnis).Substring(1));
             }
         }
 
