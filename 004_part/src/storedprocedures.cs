@@ -20,16 +20,16 @@ public class StoredProcedures
 		SqlMetaData m1 = new SqlMetaData("objektname", SqlDbType.NVarChar, 255);
 		SqlDataRecord r = new SqlDataRecord(new SqlMetaData[]{m1});
 		// Ordnerpfad einrichten
-		DirectoryInfo D1 = new DirectoryInfo(pfad.ToString());
+		DirectoryInfo verzeichnis = new DirectoryInfo(pfad.ToString());
 		
 		// Im Exzess Anweisung an Client zum Lesen vorbereiten
 		SqlContext.Pipe.SendResultsStart(r);		
 		
 		// Nur wenn Ordner existiert kann es weitergehen
-		if(D1.Exists)
+		if(verzeichnis.Exists)
 		{
 			// Für jede gefundene Datei die Spaltenwerte einstellen und an Client zurücksenden
-			foreach( FileInfo objekt in D1.GetFiles() )
+			foreach( FileInfo objekt in verzeichnis.GetFiles() )
 			{
 				r.SetValue(0,objekt.Name);
 				SqlContext.Pipe.SendResultsRow(r);
@@ -56,18 +56,18 @@ public class StoredProcedures
 		SqlDataRecord r = new SqlDataRecord(new SqlMetaData[]{m1,m2,m3});
 		
 		// Ordnerpfad einrichten
-		DirectoryInfo D1 = new DirectoryInfo(pfad.ToString());
+		DirectoryInfo verzeichnis = new DirectoryInfo(pfad.ToString());
 		
 		// Im Exzess Anweisung an Client zum Lesen vorbereiten
 		SqlContext.Pipe.SendResultsStart(r);		
 		
 		// Nur wenn Ordner existiert kann es weitergehen
-		if(D1.Exists)
+		if(verzeichnis.Exists)
 		{
 			// Erst alle Dateien auflisten
 			r.SetValue(2,(SqlBoolean)false);
 			// Für jede gefundene Datei die Spaltenwerte einstellen und an Client zurücksenden
-			foreach( FileInfo objekt in D1.GetFiles() )
+			foreach( FileInfo objekt in verzeichnis.GetFiles() )
 			{
 				r.SetValue(0,objekt.Name);
 				r.SetValue(1,(SqlInt64)objekt.Length);
@@ -77,7 +77,7 @@ public class StoredProcedures
 			// Anschließend dann erst alle Ordner
 			r.SetValue(1, System.DBNull.Value); // Eine Einstellung SetValue(,null) würde zu einem Fehleraufruf führen!
 			r.SetValue(2,(SqlBoolean)true);
-			foreach( DirectoryInfo objekt in D1.GetDirectories() )
+			foreach( DirectoryInfo objekt in verzeichnis.GetDirectories() )
 			{
 				r.SetValue(0,objekt.Name);
 				SqlContext.Pipe.SendResultsRow(r);
@@ -105,20 +105,20 @@ public class StoredProcedures
 		SqlDataRecord r = new SqlDataRecord(new SqlMetaData[]{m1,m2,m3});
 		
 		// Ordnerpfad einrichten
-		DirectoryInfo D1 = new DirectoryInfo(pfad.ToString());
+		DirectoryInfo verzeichnis = new DirectoryInfo(pfad.ToString());
 		
 		// Im Exzess Anweisung an Client zum Lesen vorbereiten
 		SqlContext.Pipe.SendResultsStart(r);		
 		
 		// Nur wenn Ordner existiert kann es weitergehen
-		if(D1.Exists)
+		if(verzeichnis.Exists)
 		{
 			// Erst alle Dateien auflisten falls dateien gewählt ist
 			if(dateien==true)
 			{
 				r.SetValue(2,(SqlBoolean)false);
 				// Für jede gefundene Datei die Spaltenwerte einstellen und an Client zurücksenden
-				foreach( FileInfo objekt in D1.GetFiles() )
+				foreach( FileInfo objekt in verzeichnis.GetFiles() )
 				{
 					r.SetValue(0,objekt.Name);
 					r.SetValue(1,(SqlInt64)objekt.Length);
@@ -131,7 +131,7 @@ public class StoredProcedures
 			{
 				r.SetValue(1, System.DBNull.Value); // Eine Einstellung SetValue(,null) würde zu einem Fehleraufruf führen!
 				r.SetValue(2,(SqlBoolean)true);
-				foreach( DirectoryInfo objekt in D1.GetDirectories() )
+				foreach( DirectoryInfo objekt in verzeichnis.GetDirectories() )
 				{
 					r.SetValue(0,objekt.Name);
 					SqlContext.Pipe.SendResultsRow(r);
