@@ -33,12 +33,12 @@ namespace sql_smo_2017
             // A new Server object wraps the shared connection on each call, so each listing reads
             // fresh metadata.
             Microsoft.SqlServer.Management.Smo.Server server = new Microsoft.SqlServer.Management.Smo.Server(srvconn);
-            string szBanken = null;
+            string szBank = null;
             // Clearing first keeps the list free of duplicates if the databases are read again.
             lib_db.Items.Clear();
             foreach (Microsoft.SqlServer.Management.Smo.Database db in server.Databases)
             {
-                szBanken = db.Name; lib_db.Items.Add(szBanken);
+                szBank = db.Name; lib_db.Items.Add(szBank);
             }           
         }
         private void tabellen_einlesen(ServerConnection srvconn, string dbname)
